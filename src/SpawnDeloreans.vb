@@ -694,15 +694,15 @@ Public Class SpawnDeloreans
 
 
         End If
-        ' Braking removes 0.2 per tick from 30, which is about 140 ticks, and the car's speed is
-        ' matched to the train's.
+        ' Braking removes 0.2 per tick from 30 down to 2, which is about 140 ticks, and the car's
+        ' speed is matched to the train's.
         If finState2 AndAlso invisibleTrain.Speed > 2.0 Then
             invisibleTrain.Speed -= 0.2
             myDel.Speed = invisibleTrain.Speed
         End If
-        ' This ends the sequence and puts the tank and engine back to the disabled state
-        ' CarCommand gives delorean_3rr.
-        If finState2 AndAlso invisibleTrain.Speed < 1.5 Then
+        ' Once braking has stopped at 2, this ends the sequence and puts the tank and engine back to
+        ' the disabled state CarCommand gives delorean_3rr.
+        If finState2 AndAlso invisibleTrain.Speed <= 2.0 Then
             finState2 = Not finState2
             GTA.Native.Function.Call("DELETE_ALL_TRAINS")
             myDel.PetrolTankHealth = 0
