@@ -192,7 +192,7 @@ Public Class BlueCoils
             If stateFin = 1.0 Then
                 ' The return sequence waits until the car moves again. It then blocks for about
                 ' 18.8 s: 6000 + 4000 + 3000 + 29 × 200 ms.
-                If Player.Character.CurrentVehicle.Speed > 0 Then
+                If Exists(Player.Character.CurrentVehicle) AndAlso Player.Character.CurrentVehicle.Speed > 0 Then
                     myextra = [Function].Call(Of Vehicle)("TURN_OFF_VEHICLE_EXTRA", Player.Character.CurrentVehicle, 1, True)
                     myextra = [Function].Call(Of Vehicle)("TURN_OFF_VEHICLE_EXTRA", Player.Character.CurrentVehicle, 5, True)
                     If Exists(P) Then
