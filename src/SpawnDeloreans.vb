@@ -160,16 +160,16 @@ Public Class SpawnDeloreans
                     GTA.Native.Function.Call("OPEN_CAR_DOOR", newcar, 3)
 
                     GTA.Native.Function.Call("SET_CAR_ENGINE_ON", newcar, 1, 1)
-                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.cURRENTvEHICLE, 0.75, 1.2, -0.55, -90.0, 90.0, 90.0, 3.0)
-                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.cURRENTvEHICLE, -0.75, 1.2, -0.55, -90.0, 90.0, 90.0, 3.0)
-                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.cURRENTvEHICLE, 0.75, -1.3, -0.55, -90.0, 90.0, 90.0, 3.0)
-                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.cURRENTvEHICLE, -0.75, -1.3, -0.55, -90.0, 90.0, 90.0, 3.0)
-                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.cURRENTvEHICLE, 0.75, 1.2, -0.55, -90.0, 90.0, 90.0, 3.0)
-                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.cURRENTvEHICLE, -0.75, 1.2, -0.55, -90.0, 90.0, 90.0, 3.0)
-                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.cURRENTvEHICLE, 0.75, -1.3, -0.55, -90.0, 90.0, 90.0, 3.0)
-                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.cURRENTvEHICLE, -0.75, -1.3, -0.55, -90.0, 90.0, 90.0, 3.0)
+                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.CurrentVehicle, 0.75, 1.2, -0.55, -90.0, 90.0, 90.0, 3.0)
+                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.CurrentVehicle, -0.75, 1.2, -0.55, -90.0, 90.0, 90.0, 3.0)
+                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.CurrentVehicle, 0.75, -1.3, -0.55, -90.0, 90.0, 90.0, 3.0)
+                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.CurrentVehicle, -0.75, -1.3, -0.55, -90.0, 90.0, 90.0, 3.0)
+                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.CurrentVehicle, 0.75, 1.2, -0.55, -90.0, 90.0, 90.0, 3.0)
+                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.CurrentVehicle, -0.75, 1.2, -0.55, -90.0, 90.0, 90.0, 3.0)
+                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.CurrentVehicle, 0.75, -1.3, -0.55, -90.0, 90.0, 90.0, 3.0)
+                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "bang_dusty", Player.Character.CurrentVehicle, -0.75, -1.3, -0.55, -90.0, 90.0, 90.0, 3.0)
 
-                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "ambient_dry_ice", Player.Character.cURRENTvEHICLE, 0, 0, -0.55, 0, 0, 0, 0.4)
+                    GTA.Native.Function.Call("START_PTFX_ON_VEH", "ambient_dry_ice", Player.Character.CurrentVehicle, 0, 0, -0.55, 0, 0, 0, 0.4)
                     GTA.Native.Function.Call("DRAW_LIGHT_WITH_RANGE", 0.35, -2.3, 0.47, 255, 255, 255, 10, 70)
 
                     ' luz makes luces_tick place the rear lights. SpawnCar clears it again.
@@ -182,8 +182,8 @@ Public Class SpawnDeloreans
                 ' The steps run for about 16 frames, with a from 0 to 0.975, and each step yields
                 ' one frame.
                 For a = 0 To 1 Step 0.065
-                    GTA.Native.Function.Call("CONTROL_CAR_DOOR", Player.Character.cURRENTvEHICLE, 2, True, 25 - a)
-                    GTA.Native.Function.Call("CONTROL_CAR_DOOR", Player.Character.cURRENTvEHICLE, 3, True, 25 - a)
+                    GTA.Native.Function.Call("CONTROL_CAR_DOOR", Player.Character.CurrentVehicle, 2, True, 25 - a)
+                    GTA.Native.Function.Call("CONTROL_CAR_DOOR", Player.Character.CurrentVehicle, 3, True, 25 - a)
                     Wait(1)
 
                 Next
@@ -232,8 +232,8 @@ Public Class SpawnDeloreans
                 Dim a As Double
 
                 For a = 0 To 1 Step 0.065
-                    GTA.Native.Function.Call("CONTROL_CAR_DOOR", Player.Character.cURRENTvEHICLE, 2, True, 0 + a)
-                    GTA.Native.Function.Call("CONTROL_CAR_DOOR", Player.Character.cURRENTvEHICLE, 3, True, 0 + a)
+                    GTA.Native.Function.Call("CONTROL_CAR_DOOR", Player.Character.CurrentVehicle, 2, True, 0 + a)
+                    GTA.Native.Function.Call("CONTROL_CAR_DOOR", Player.Character.CurrentVehicle, 3, True, 0 + a)
                     Wait(1)
                 Next
                 Dim oldcar As Vehicle = Player.Character.CurrentVehicle
@@ -267,8 +267,8 @@ Public Class SpawnDeloreans
                     a = 0
 
                     For a = 0 To 1 Step 0.065
-                        GTA.Native.Function.Call("CONTROL_CAR_DOOR", Player.Character.cURRENTvEHICLE, 2, True, 25 - a)
-                        GTA.Native.Function.Call("CONTROL_CAR_DOOR", Player.Character.cURRENTvEHICLE, 3, True, 25 - a)
+                        GTA.Native.Function.Call("CONTROL_CAR_DOOR", Player.Character.CurrentVehicle, 2, True, 25 - a)
+                        GTA.Native.Function.Call("CONTROL_CAR_DOOR", Player.Character.CurrentVehicle, 3, True, 25 - a)
                         Wait(1)
                     Next
                     bEffectRunning = Not bEffectRunning
