@@ -304,7 +304,7 @@ Public Class BlueCoils
                     ' Clearing the flag makes the return sequence run once per trip.
                     stateFin = 0.0
 
-                    Player.Character.CurrentVehicle.DoorLock = 0
+                    Player.Character.CurrentVehicle.DoorLock = DoorLock.None
                 End If
             End If
         End If

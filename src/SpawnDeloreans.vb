@@ -218,9 +218,9 @@ Public Class SpawnDeloreans
         If myLight1.Enabled = True AndAlso myLight2.Enabled = True Then
 
 
-            Dim luces1 = GTA.Native.Function.Call(Of Object)("DRAW_CORONA", myLight1.Position.X, myLight1.Position.Y, myLight1.Position.Z, 60.5F, 0, 0, 50, 50, 50)
+            GTA.Native.Function.Call("DRAW_CORONA", myLight1.Position.X, myLight1.Position.Y, myLight1.Position.Z, 60.5F, 0, 0, 50, 50, 50)
 
-            Dim luces2 = GTA.Native.Function.Call(Of Object)("DRAW_CORONA", myLight2.Position.X, myLight2.Position.Y, myLight2.Position.Z, 60.5F, 0, 0, 50, 50, 50)
+            GTA.Native.Function.Call("DRAW_CORONA", myLight2.Position.X, myLight2.Position.Y, myLight2.Position.Z, 60.5F, 0, 0, 50, 50, 50)
 
         End If
     End Sub
@@ -264,7 +264,6 @@ Public Class SpawnDeloreans
                     luz = False
                 Else
                     My.Computer.Audio.Play(".\Scripts\sound\HoverOff.wav")
-                    a = 0
 
                     For a = 0 To 1 Step 0.065
                         GTA.Native.Function.Call("CONTROL_CAR_DOOR", Player.Character.CurrentVehicle, 2, True, 25 - a)
