@@ -14,11 +14,11 @@ Public Class SpawnDeloreans
     Private convertNotHover As Integer = Settings.GetValueKey("convertNotHover", "Keys", Keys.F8)
     Private GetOutDelorean As Integer = Settings.GetValueKey("GetOutDelorean", "Keys", Keys.F)
 
-    Private modelCheckAux0 As Model = Settings.GetValueModel("delorean_1", "deloreans")
-    Private modelCheckAux1 As Model = Settings.GetValueModel("delorean_2", "deloreans")
-    Private modelCheckAux2 As Model = Settings.GetValueModel("delorean_2h", "deloreans")
-    Private modelCheckAux3 As Model = Settings.GetValueModel("delorean_3", "deloreans")
-    Private modelCheckAux4 As Model = Settings.GetValueModel("delorean_3rr", "deloreans")
+    Private delorean1Model As Model = Settings.GetValueModel("delorean_1", "deloreans")
+    Private delorean2Model As Model = Settings.GetValueModel("delorean_2", "deloreans")
+    Private delorean2hModel As Model = Settings.GetValueModel("delorean_2h", "deloreans")
+    Private delorean3Model As Model = Settings.GetValueModel("delorean_3", "deloreans")
+    Private delorean3rrModel As Model = Settings.GetValueModel("delorean_3rr", "deloreans")
 
     Private turboOn As Boolean = False
 
@@ -88,16 +88,16 @@ Public Class SpawnDeloreans
         Dim Model As Model
         Select Case Parameter.ToInteger(0)
             Case 1
-                Model = modelCheckAux0
+                Model = delorean1Model
                 Exit Select
             Case 2
-                Model = modelCheckAux1
+                Model = delorean2Model
                 Exit Select
             Case 3
-                Model = modelCheckAux3
+                Model = delorean3Model
                 Exit Select
             Case 4
-                Model = modelCheckAux4
+                Model = delorean3rrModel
                 Exit Select
         End Select
         Dim nv As Vehicle = World.CreateVehicle(Model, Player.Character.Position.Around(4))
@@ -109,7 +109,7 @@ Public Class SpawnDeloreans
 
             ' delorean_3rr starts with an empty tank and the engine off. Only the launch sequence
             ' in trainEngine_tick turns them on again.
-            If nv.Model = modelCheckAux4 Then
+            If nv.Model = delorean3rrModel Then
                 nv.PetrolTankHealth = 0
                 nv.EngineRunning = False
             End If
@@ -120,7 +120,7 @@ Public Class SpawnDeloreans
 
     Sub SpawnFlyCar()
         If Exists(Player.Character.CurrentVehicle) = True Then
-            If (Player.Character.CurrentVehicle.Model = modelCheckAux1) Then
+            If (Player.Character.CurrentVehicle.Model = delorean2Model) Then
                 Dim oldcar As Vehicle = Player.Character.CurrentVehicle
                 Dim oldpos As Vector3 = Player.Character.CurrentVehicle.Position
                 Dim oldSpeed As Double = Player.Character.CurrentVehicle.Speed
@@ -227,7 +227,7 @@ Public Class SpawnDeloreans
 
     Sub SpawnCar()
         If Exists(Player.Character.CurrentVehicle) = True Then
-            If (Player.Character.CurrentVehicle.Model = modelCheckAux2) Then
+            If (Player.Character.CurrentVehicle.Model = delorean2hModel) Then
                 My.Computer.Audio.Play(".\Scripts\sound\HoverOff.wav")
                 Dim a As Double
 
@@ -286,7 +286,7 @@ Public Class SpawnDeloreans
     ''' </summary>
     Private Sub Turbo_keyDown(sender As Object, e As GTA.KeyEventArgs) Handles MyBase.KeyDown
         If Exists(Player.Character.CurrentVehicle) = True Then
-            If (Player.Character.CurrentVehicle.Model = modelCheckAux2) Or (Player.Character.CurrentVehicle.Model = modelCheckAux1) Then
+            If (Player.Character.CurrentVehicle.Model = delorean2hModel) Or (Player.Character.CurrentVehicle.Model = delorean2Model) Then
                 If e.Key = turboKey Then
                     turboOn = Not turboOn
                     If turboOn Then
@@ -327,7 +327,7 @@ Public Class SpawnDeloreans
     ''' </summary>
     Private Sub Turbo_tick(sender As Object, e As EventArgs) Handles MyBase.Tick
         If turboOn = True AndAlso Exists(Player.Character.CurrentVehicle) = True Then
-            If Player.Character.CurrentVehicle.Model = modelCheckAux2 Or Player.Character.CurrentVehicle.Model = modelCheckAux1 Then
+            If Player.Character.CurrentVehicle.Model = delorean2hModel Or Player.Character.CurrentVehicle.Model = delorean2Model Then
                 If timeReset > 0 Then
                     timeReset -= Me.Interval
 
@@ -345,7 +345,7 @@ Public Class SpawnDeloreans
 
 
         If turboOn = True AndAlso Exists(Player.Character.CurrentVehicle) = True Then
-            If (Player.Character.CurrentVehicle.Model = modelCheckAux2) Or (Player.Character.CurrentVehicle.Model = modelCheckAux1) Then
+            If (Player.Character.CurrentVehicle.Model = delorean2hModel) Or (Player.Character.CurrentVehicle.Model = delorean2Model) Then
                 If e.Key = turboKey Then
                     turboOn = Not turboOn
                     turbo1 = GTA.Native.Function.Call(Of Integer)("STOP_PTFX", turbo1)
@@ -372,7 +372,7 @@ Public Class SpawnDeloreans
     ''' </summary>
     Private Sub greenlights_keyDown(sender As Object, e As GTA.KeyEventArgs) Handles MyBase.KeyDown
         If Exists(Player.Character.CurrentVehicle) = True Then
-            If (Player.Character.CurrentVehicle.Model = modelCheckAux2) Then
+            If (Player.Character.CurrentVehicle.Model = delorean2hModel) Then
                 If e.Key = GetOutDelorean Then
                     bEffectRunning = Not bEffectRunning
                     Game.DisplayText("HOVER " & bEffectRunning.ToString())
@@ -397,7 +397,7 @@ Public Class SpawnDeloreans
 
     Private Sub greenlights2_keyDown(sender As Object, e As GTA.KeyEventArgs) Handles MyBase.KeyDown
         If Exists(Player.Character.CurrentVehicle) = True Then
-            If (Player.Character.CurrentVehicle.Model = modelCheckAux2) Then
+            If (Player.Character.CurrentVehicle.Model = delorean2hModel) Then
                 If e.Key = convertNotHover Then
                     bEffectRunning = Not bEffectRunning
                     Game.DisplayText("HOVER " & bEffectRunning.ToString())
@@ -427,7 +427,7 @@ Public Class SpawnDeloreans
     ''' </summary>
     Private Sub greenlights_keyUp(sender As Object, e As GTA.KeyEventArgs) Handles MyBase.KeyUp
         If Exists(Player.Character.CurrentVehicle) = True Then
-            If (Player.Character.CurrentVehicle.Model = modelCheckAux2) Then
+            If (Player.Character.CurrentVehicle.Model = delorean2hModel) Then
                 If e.Key = convertHover Then
                     bEffectRunning = True
                     Game.DisplayText("HOVER " & bEffectRunning.ToString())
@@ -460,7 +460,7 @@ Public Class SpawnDeloreans
         If (bEffectRunning = True) AndAlso (Exists(Player.Character.CurrentVehicle) = True) Then
 
 
-            If (Player.Character.CurrentVehicle.Model = modelCheckAux2) Then
+            If (Player.Character.CurrentVehicle.Model = delorean2hModel) Then
                 If timeRestart > 0 Then
                     timeRestart -= Me.Interval
 
@@ -531,7 +531,7 @@ Public Class SpawnDeloreans
 
     Private Sub AttachTrain_keyDown(sender As Object, e As GTA.KeyEventArgs) Handles MyBase.KeyDown
         If Player.Character.IsInVehicle Then
-            If Player.Character.CurrentVehicle.Model = modelCheckAux4 Then
+            If Player.Character.CurrentVehicle.Model = delorean3rrModel Then
 
                 If e.Key = CenterAndPush Then
                     ' Clearing every train first leaves the mission train created next as the only
