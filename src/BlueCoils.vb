@@ -22,7 +22,7 @@ Public Class BlueCoils
     Dim myextra As Vehicle
     Dim timeCont As Short
     Dim stateFin As Single
-    Dim P As Ped
+    Dim passenger As Ped
     Dim tmpColor As ColorIndex
 
     ''' <summary>
@@ -117,7 +117,7 @@ Public Class BlueCoils
 
                         ' Refreshed every tick above 29.5. The vanish step at 32 or more reuses it
                         ' in the same tick, and the return step shows it again.
-                        P = Player.Character.CurrentVehicle.GetPedOnSeat(VehicleSeat.RightFront)
+                        passenger = Player.Character.CurrentVehicle.GetPedOnSeat(VehicleSeat.RightFront)
                         ' timeCont steps by 10 and wraps to 0, so this holds every fifth tick. All
                         ' ten effects are stopped before their handles are overwritten, so only
                         ' one set is live.
@@ -155,11 +155,11 @@ Public Class BlueCoils
                 If circuitOn Then
                     If bSOn Then
                         ' Needs both hotkeys armed. Speed 32 or more also passed the 29.5 branch
-                        ' this tick, so P is current.
+                        ' this tick, so passenger is current.
                         If Player.Character.CurrentVehicle.Speed >= 32 Then
                             Player.Character.WillFlyThroughWindscreen = True
-                            If Exists(P) Then
-                                P.Visible = False
+                            If Exists(passenger) Then
+                                passenger.Visible = False
                             End If
                             Wait(1000)
                             ' Clearing bSOn makes each trip need Subtract again, so this fires
@@ -195,8 +195,8 @@ Public Class BlueCoils
                 If Exists(Player.Character.CurrentVehicle) AndAlso Player.Character.CurrentVehicle.Speed > 0 Then
                     myextra = [Function].Call(Of Vehicle)("TURN_OFF_VEHICLE_EXTRA", Player.Character.CurrentVehicle, 1, True)
                     myextra = [Function].Call(Of Vehicle)("TURN_OFF_VEHICLE_EXTRA", Player.Character.CurrentVehicle, 5, True)
-                    If Exists(P) Then
-                        P.Visible = True
+                    If Exists(passenger) Then
+                        passenger.Visible = True
                     End If
                     ' Thirty steps of 0.5 below bring dirt from 15 back to 0.
                     Player.Character.CurrentVehicle.Dirtyness = 15.0

@@ -49,7 +49,7 @@ Public Class SpawnDeloreans
 
     Private myTrain, invisibleTrain, myDel, machine, carriage1, carriage2 As Vehicle
     Private engineT As Boolean = False, finState1 As Boolean = False, finState2 As Boolean = False
-    Private P As Ped
+    Private passenger As Ped
 
     Dim luz As Boolean = False
 
@@ -126,13 +126,13 @@ Public Class SpawnDeloreans
                 Dim oldSpeed As Double = Player.Character.CurrentVehicle.Speed
                 Dim oldcolor As ColorIndex = Player.Character.CurrentVehicle.Color
                 Dim oldDirty As Double = Player.Character.CurrentVehicle.Dirtyness
-                Dim oldDriver As Ped = Player.Character.CurrentVehicle.GetPedOnSeat(VehicleSeat.RightFront)
+                Dim oldPassenger As Ped = Player.Character.CurrentVehicle.GetPedOnSeat(VehicleSeat.RightFront)
                 ' The new car is created 100 units above the player so it cannot hit the old car.
                 ' It is moved to the old position only after the old car has been deleted.
                 Dim newcar As Vehicle = World.CreateVehicle("BTTF2H", Player.Character.Position + Vector3.WorldUp * 100)
 
-                If Exists(oldDriver) Then
-                    oldDriver.Task.WarpIntoVehicle(newcar, VehicleSeat.RightFront)
+                If Exists(oldPassenger) Then
+                    oldPassenger.Task.WarpIntoVehicle(newcar, VehicleSeat.RightFront)
                 End If
                 If Exists(newcar) = True Then
                     newcar.NoLongerNeeded()
@@ -241,14 +241,14 @@ Public Class SpawnDeloreans
                 Dim oldSpeed As Double = Player.Character.CurrentVehicle.Speed
                 Dim oldcolor As ColorIndex = Player.Character.CurrentVehicle.Color
                 Dim oldDirty As Double = Player.Character.CurrentVehicle.Dirtyness
-                Dim oldDriver As Ped = Player.Character.CurrentVehicle.GetPedOnSeat(VehicleSeat.RightFront)
+                Dim oldPassenger As Ped = Player.Character.CurrentVehicle.GetPedOnSeat(VehicleSeat.RightFront)
                 Dim newcar As Vehicle = World.CreateVehicle("BTTF2", Player.Character.Position + Vector3.WorldUp * 100)
 
                 If Exists(newcar) = True Then
                     newcar.NoLongerNeeded()
                     newcar.Rotation = Player.Character.CurrentVehicle.Rotation
-                    If Exists(oldDriver) Then
-                        oldDriver.Task.WarpIntoVehicle(newcar, VehicleSeat.RightFront)
+                    If Exists(oldPassenger) Then
+                        oldPassenger.Task.WarpIntoVehicle(newcar, VehicleSeat.RightFront)
                     End If
                     Wait(1)
                     oldcar.Delete()
@@ -611,7 +611,7 @@ Public Class SpawnDeloreans
         ' timeReset = 0 is only set by AttachTrain_keyDown's spawn key. Setting it to 10 below
         ' keeps this start branch from firing again on the next tick.
         If timeReset = 0 AndAlso Exists(invisibleTrain) AndAlso Exists(myTrain) AndAlso myTrain.isTouching(myDel) Then
-            P = Player.Character.CurrentVehicle.GetPedOnSeat(VehicleSeat.RightFront)
+            passenger = Player.Character.CurrentVehicle.GetPedOnSeat(VehicleSeat.RightFront)
 
             Player.Character.WillFlyThroughWindscreen = False
 
@@ -636,8 +636,8 @@ Public Class SpawnDeloreans
                 myDel.EngineRunning = True
             End If
 
-            If Exists(P) Then
-                P.Visible = False
+            If Exists(passenger) Then
+                passenger.Visible = False
             End If
             Wait(1000)
 
@@ -659,8 +659,8 @@ Public Class SpawnDeloreans
             Wait(100)
             invisibleTrain = World.CreateMissionTrain(Player.Character.CurrentVehicle.Position)
 
-            If Exists(P) Then
-                P.Visible = True
+            If Exists(passenger) Then
+                passenger.Visible = True
             End If
 
             If Exists(invisibleTrain) Then
